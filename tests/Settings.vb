@@ -1,0 +1,50 @@
+Imports Microsoft.Win32
+
+''' <summary>Test helper: a full set of HealthMonitor settings in the (per-run) registry, and log.txt access.</summary>
+Public Module Settings
+    Public ReadOnly Property LogFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "log.txt")
+
+    Public Sub Reset()
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\HealthMonitor", False)
+        IO.File.Delete(LogFile)
+    End Sub
+
+    Public Function ReadLog() As String
+        Return If(IO.File.Exists(LogFile), IO.File.ReadAllText(LogFile), "")
+    End Function
+
+    Public Sub SetValue(ByVal key As String, ByVal name As String, ByVal value As Object)
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\HealthMonitor\" & key)
+            k.SetValue(name, CStr(value))
+        End Using
+    End Sub
+
+    Public Function GetValue(ByVal key As String, ByVal name As String) As String
+        Using k As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\HealthMonitor\" & key)
+            Return If(k Is Nothing, Nothing, CStr(k.GetValue(name)))
+        End Using
+    End Function
+
+    ''' <summary>Writes every value readParameters reads: all checks off, two services, two event filters.</summary>
+    Public Sub WriteAll()
+        Reset()
+        For Each pair As String() In {
+            ({"Notification", "Sender", "hm@localhost"}), ({"Notification", "Receiver", "admin@localhost"}), ({"Notification", "SMTP", "127.0.0.1"}),
+            ({"Notification", "SMTPAuthenticated", "False"}), ({"Notification", "SMTPUsername", ""}), ({"Notification", "SMTPPassword", ""}),
+            ({"Notification", "NotificationMailEnabled", "False"}), ({"Notification", "NotificationLogFile", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "notification.log")}),
+            ({"Notification", "NotificationLogFileEnabled", "False"}), ({"Notification", "NotificationRule", "1"}), ({"Notification", "NotificationTimeOut", "3 Hour"}),
+            ({"Notification", "NotificationNETSENDReceiver", ""}), ({"Notification", "NotificationNETSENDEnabled", "False"}),
+            ({"Logging\MSSQL", "ServerName", ""}), ({"Logging\MSSQL", "DBName", "Healthmonitor"}), ({"Logging\MSSQL", "LoginAct", ""}),
+            ({"Logging\MSSQL", "LoginPwd", ""}), ({"Logging\MSSQL", "Enabled", "False"}),
+            ({"CheckDisk", "DiskThreshold", "10"}), ({"CheckDisk", "DiskCheckType", "Percentage"}), ({"CheckDisk", "DiskCheckTime", "3600"}), ({"CheckDisk", "DiskCheckEnabled", "False"}),
+            ({"CheckEvent", "EventCheckTime", "120"}), ({"CheckEvent", "EventCheckLastLog", ""}), ({"CheckEvent", "EventCheckEnabled", "False"}), ({"CheckEvent", "EventFilterLogic", "Exclusion"}),
+            ({"CheckEvent\Filters", "ID_0", "9999"}), ({"CheckEvent\Filters", "SO_1", "Perflib"}),
+            ({"CheckService", "ServiceCheckEnabled", "False"}), ({"CheckService", "ServiceCheckTime", "600"}),
+            ({"CheckService\ServiceList", "Cron Daemon", "1"}), ({"CheckService\ServiceList", "Print Spooler", "0"}),
+            ({"CheckCPU", "CPUThreshold", "90"}), ({"CheckCPU", "CPUCheckType", "Simple"}), ({"CheckCPU", "CPUCheckTime", "600"}), ({"CheckCPU", "CPUCheckEnabled", "False"}),
+            ({"CheckMemory", "MemoryThreshold", "20"}), ({"CheckMemory", "MemoryCheckType", "Percentage"}), ({"CheckMemory", "MemoryCheckTime", "600"}), ({"CheckMemory", "MemoryCheckEnabled", "False"}),
+            ({"General", "CheckUpdateOnStartup", "False"})}
+            SetValue(pair(0), pair(1), pair(2))
+        Next
+    End Sub
+End Module
