@@ -1,0 +1,12 @@
+' The stand-in servers in one program:
+'   StubServers.exe servicehost <service exe>               the Windows service manager's host (ServiceHost.vb)
+Module Program
+    Function Main(ByVal args As String()) As Integer
+        Select Case If(args.Length > 0, args(0), "")
+            Case "servicehost" : Return ServiceHost.Run(args(1))
+            Case Else
+                Console.Error.WriteLine("usage: StubServers.exe servicehost <service exe>")
+                Return 2
+        End Select
+    End Function
+End Module
