@@ -16,10 +16,7 @@ Public Class ServiceControlTests
         Assert.Matches("Starting HealthMonitor \d+\.\d+\.\d+\.\d+", Settings.ReadLog())
 
         controller.ExecuteCommand(128)
-        Dim until As DateTime = DateTime.Now.AddMinutes(1)
-        Do While Settings.GetValue("CheckDisk", "CheckStatus") <> "False" AndAlso DateTime.Now < until
-            Threading.Thread.Sleep(100)
-        Loop
+        Settings.WaitFor(Function() Settings.GetValue("CheckDisk", "CheckStatus") = "False")
         Assert.Equal("False", Settings.GetValue("CheckDisk", "CheckStatus"))
 
         controller.Stop()

@@ -4,6 +4,14 @@ Imports Microsoft.Win32
 Public Module Settings
     Public ReadOnly Property LogFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "log.txt")
 
+    ''' <summary>Waits at most a minute for the condition.</summary>
+    Public Sub WaitFor(ByVal condition As Func(Of Boolean))
+        Dim until As DateTime = DateTime.Now.AddMinutes(1)
+        Do Until condition() OrElse DateTime.Now > until
+            Threading.Thread.Sleep(100)
+        Loop
+    End Sub
+
     Public Sub Reset()
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\HealthMonitor", False)
         IO.File.Delete(LogFile)
