@@ -1,0 +1,76 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports Tray = [Interface]
+
+''' <summary>The tray program's screens (they need an X display: the test command runs under Xvfb).</summary>
+<Collection("registry")>
+Public Class InterfaceTests
+    Private Const RunKey As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Run"
+
+    Public Sub New()
+        Settings.WriteAll()
+        Assert.True(Tray.Parameters.readParameters())
+    End Sub
+
+    Private Shared Function RunEntryExists() As Boolean
+        Using k = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(RunKey)
+            Return k IsNot Nothing AndAlso k.GetValue("HealthMonitor") IsNot Nothing
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub SettingsApplySavesTheEditedValues()
+        Using form As New Tray.SettingsFrm()
+            form.Show()
+            Assert.Equal("10", form.DiskThresholdTextBox.Text)
+            Assert.False(form.ApplyButton.Enabled)
+            form.DiskThresholdTextBox.Text = "25"
+            Dim spooler As Integer = form.ServicesCheckedListBox.Items.IndexOf("Print Spooler")
+            Assert.False(form.ServicesCheckedListBox.GetItemChecked(spooler))
+            form.ServicesCheckedListBox.SetItemChecked(spooler, True)
+            form.RunOnStartupCheckBox.Checked = True
+            Assert.True(form.ApplyButton.Enabled)
+            form.ApplyButton.PerformClick()
+
+            Assert.Equal("25", Settings.GetValue("CheckDisk", "DiskThreshold"))
+            Assert.Equal("1", Settings.GetValue("CheckService\ServiceList", "Print Spooler"))
+            Assert.Equal("1", Settings.GetValue("CheckService\ServiceList", "Cron Daemon"))
+            Assert.True(RunEntryExists())
+            Assert.False(form.ApplyButton.Enabled)
+
+            form.RunOnStartupCheckBox.Checked = False
+            form.ApplyButton.PerformClick()
+            Assert.False(RunEntryExists())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportBringsBackTheExportedGroups()
+        Dim file As String = IO.Path.GetTempFileName()
+        Tray.Main.form3 = New Tray.ImportExport()
+        Tray.Main.form3.Show()
+        Tray.Main.form3.CheckBox5.Checked = False ' CPU is left out of the file
+        SetPrivate(Tray.Main.form3, "ExportFile", file)
+        Assert.Contains("Export complete", Answering(DialogResult.OK, AddressOf Tray.Main.form3.Button1.PerformClick))
+
+        Tray.Parameters.DiskThreshold = 55
+        Tray.Parameters.CPUThreshold = 77
+        Tray.Parameters.NotificationRule = "3"
+
+        Tray.Main.form3 = New Tray.ImportExport()
+        Dim import As Tray.ImportExport = Tray.Main.form3
+        import.Show()
+        SetPrivate(import, "ImportFile", file)
+        Answering(DialogResult.Cancel, Sub() import.RadioButton2.Checked = True)
+        Assert.True(import.CheckBox2.Checked)
+        Assert.True(import.CheckBox7.Checked)
+        Assert.False(import.CheckBox5.Checked)
+        Assert.Contains("Import complete, please save the settings using Apply button", Answering(DialogResult.OK, AddressOf import.Button1.PerformClick))
+
+        Assert.Equal(10.0, Tray.Parameters.DiskThreshold)
+        Assert.Equal("1", Tray.Parameters.NotificationRule)
+        Assert.Equal(77.0, Tray.Parameters.CPUThreshold)
+        Assert.True(Tray.Main.form1.ApplyButton.Enabled)
+        Tray.Main.form1.Close()
+    End Sub
+End Class
