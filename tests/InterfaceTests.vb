@@ -74,3 +74,34 @@ Public Class InterfaceTests
         Tray.Main.form1.Close()
     End Sub
 End Class
+
+<Collection("registry")>
+Public Class UpdateTests
+    Private Shared Function WriteRelease(ByVal file As String, ByVal version As String) As String
+        IO.File.WriteAllText(file, "<?xml version=""1.0""?><Release><ReleaseVersion>" & version & "</ReleaseVersion><Details>Faster checks^New rules</Details><URL>http://releases.example/hm.zip</URL></Release>")
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub CheckForUpdateShowsANewerReleaseOnly()
+        Tray.Parameters.Release = "1.0"
+        Dim release As String = WriteRelease(IO.Path.GetTempFileName(), "9.9")
+        Using server As Process = Settings.StartServer(80, "releaseserver", "80", release)
+            Try
+                Assert.Empty(Answering(DialogResult.OK, Sub() Tray.CheckForUpdate.NeedUpdate(False)))
+                Dim info As Tray.VersionInfo = Application.OpenForms.OfType(Of Tray.VersionInfo)().Single()
+                Assert.EndsWith("9.9", info.Version.Text)
+                Assert.Equal("Faster checks" & vbCrLf & "New rules", info.TextBox1.Text)
+                Assert.Equal("http://releases.example/hm.zip", info.LinkLabel1.Text)
+                info.Close()
+
+                WriteRelease(release, "1.0")
+                Assert.Empty(Answering(DialogResult.OK, Sub() Tray.CheckForUpdate.NeedUpdate(False)))
+                Assert.Equal({"Your version is already updated"}, Answering(DialogResult.OK, Sub() Tray.CheckForUpdate.NeedUpdate(True)))
+                Assert.Empty(Application.OpenForms.OfType(Of Tray.VersionInfo)())
+            Finally
+                server.Kill()
+            End Try
+        End Using
+    End Sub
+End Class

@@ -90,14 +90,4 @@ Public Class NotificationTests
         WaitFor(Function() IO.File.Exists(netSendLog))
         Assert.Contains("ADMINPC: Check Disk: Error", IO.File.ReadAllText(netSendLog))
     End Sub
-
-    Private Shared Function PortOpen(ByVal port As Integer) As Boolean
-        Try
-            Using c As New Net.Sockets.TcpClient("127.0.0.1", port)
-                Return True
-            End Using
-        Catch ex As Net.Sockets.SocketException
-            Return False
-        End Try
-    End Function
 End Class

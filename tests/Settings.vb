@@ -12,6 +12,24 @@ Public Module Settings
         Loop
     End Sub
 
+    Public Function PortOpen(ByVal port As Integer) As Boolean
+        Try
+            Using c As New Net.Sockets.TcpClient("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Starts a stand-in server of StubServers.exe and waits until it listens on the port.</summary>
+    Public Function StartServer(ByVal port As Integer, ByVal ParamArray args As String()) As Process
+        Dim exe As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StubServers.exe")
+        Dim server As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args)) With {.UseShellExecute = False})
+        WaitFor(Function() PortOpen(port))
+        Return server
+    End Function
+
     Public Sub Reset()
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\HealthMonitor", False)
         IO.File.Delete(LogFile)
