@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 
 <ProgId("Scripting.FileSystemObject")>
 Public Class FileSystemObject
-    ''' <summary>IOMode 1 reads, 2 writes, 8 appends; create makes a missing file.</summary>
+    ''' <summary>IOMode 8 appends, any other mode writes the file anew; create makes a missing file.</summary>
     Public Function OpenTextFile(ByVal path As String, Optional ByVal mode As Integer = 1, Optional ByVal create As Boolean = False) As TextStream
         path = path.Replace("\"c, "/"c)
         If Not create AndAlso Not File.Exists(path) Then Throw New FileNotFoundException("File not found", path)

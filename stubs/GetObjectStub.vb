@@ -17,7 +17,7 @@ End Module
 ''' <summary>The registry provider of WMI's root\default namespace; only EnumValues.</summary>
 Public Class StdRegProv
     ''' <summary>Fills names with the value names of the key; Nothing when it holds none. Returns 0, or 2 for a missing key.</summary>
-    Public Function EnumValues(ByVal hDefKey As Integer, ByVal sSubKeyName As String, ByRef sNames As Object, Optional ByRef iTypes As Object = Nothing) As Integer
+    Public Function EnumValues(ByVal hDefKey As Integer, ByVal sSubKeyName As String, ByRef sNames As Object) As Integer
         Dim root As RegistryKey = If(hDefKey = &H80000001, Registry.CurrentUser, Registry.LocalMachine)
         Using k As RegistryKey = root.OpenSubKey(sSubKeyName, False)
             sNames = Nothing
