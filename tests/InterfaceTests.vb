@@ -105,3 +105,59 @@ Public Class UpdateTests
         End Using
     End Sub
 End Class
+
+''' <summary>The tray program's own start-up defaults and menu.</summary>
+<Collection("registry")>
+Public Class TrayTests
+    Private Shared Sub Click(ByVal item As String)
+        Tray.Main.mnucntMenu(New MenuItem(item), EventArgs.Empty)
+    End Sub
+
+    <Fact>
+    Public Sub FirstRunDefaultsListTheServicesFile()
+        Settings.Reset()
+        Assert.False(Tray.Parameters.readParameters())
+        Tray.Parameters.loadDefaultParameters()
+        Assert.Equal(3, Tray.Parameters.NumOfService)
+        Dim services = Enumerable.Range(0, 4).Select(Function(i) Tray.Parameters.ServiceArray(1, i) & "=" & Tray.Parameters.ServiceArray(0, i)).ToArray()
+        Assert.Equal({"Cron Daemon=1", "OpenSSH Server=1", "Print Spooler=0", "System Logging Service=1"}, services)
+        Assert.Matches("^\d{14}\.\d{6}[+-]\d{3}$", Tray.Parameters.EventCheckLastLog) ' the newest event 9999, just written
+        Assert.True(Tray.Parameters.LoadedDefaultParameters)
+    End Sub
+
+    <Fact>
+    Public Sub MenuStartsChecksAndStopsTheService()
+        Settings.WriteAll()
+        Settings.SetValue("CheckDisk", "DiskThreshold", "100") ' every disk with anything on it trips
+        Environment.SetEnvironmentVariable("SERVICE_EXE_HEALTHMONITOR", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HealthMonitor.exe"))
+        Tray.Main.myController = New ServiceController("HealthMonitor")
+        Assert.Empty(Answering(DialogResult.OK, Sub() Click("Start")))
+        Assert.Equal({"Service already started !"}, Answering(DialogResult.OK, Sub() Click("Start")))
+        Assert.Equal({"Status is Error"}, Answering(DialogResult.OK, Sub() Click("Check Disk Status")))
+        Assert.Empty(Answering(DialogResult.OK, Sub() Click("Stop")))
+        Assert.Equal("Stopped", Tray.Main.myController.Status.ToString())
+        Assert.Equal({"Service already stopped !"}, Answering(DialogResult.OK, Sub() Click("Stop")))
+        Tray.Main.myController = New ServiceController("NotInstalled")
+        Assert.Equal({"HealthMonitor service is not installed or the service is disbaled !"}, Answering(DialogResult.OK, Sub() Click("Start")))
+    End Sub
+
+    <Fact>
+    Public Sub HelpAndAboutOpenTheBrowser()
+        Dim opened As String = IO.Path.GetTempFileName()
+        Dim browser As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(browser, "#!/bin/sh" & vbLf & "echo ""$1"" >> " & opened & vbLf)
+        Process.Start("chmod", "+x " & browser).WaitForExit()
+        Environment.SetEnvironmentVariable("BROWSER", browser)
+        Try
+            Click("Help")
+            Using about As New Tray.About()
+                about.Show()
+                GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(about.PictureBox2, {EventArgs.Empty})
+            End Using
+            Settings.WaitFor(Function() IO.File.ReadAllLines(opened).Length = 2)
+            Assert.Equal({"http://help.example/faq.html", "http://sourceforge.net/donate/index.php?group_id=88973"}, IO.File.ReadAllLines(opened))
+        Finally
+            Environment.SetEnvironmentVariable("BROWSER", Nothing)
+        End Try
+    End Sub
+End Class
