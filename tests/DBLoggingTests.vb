@@ -9,10 +9,7 @@ Public Class SqlServerFixture
     Private ReadOnly server As Process
 
     Public Sub New()
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Port = Settings.FreePort()
         server = Settings.StartServer(Port, "sqlserver", CStr(Port), "sa", "Secret1", Data)
         Using conn As New SqlConnection("User Id=sa;Password=Secret1;Data Source=127.0.0.1," & Port)
             conn.Open()

@@ -50,10 +50,7 @@ Public Class NotificationTests
 
     <Fact>
     Public Sub MailAndNetSendReachTheirTargets()
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = Settings.FreePort()
         Dim info As New ProcessStartInfo("/usr/bin/python3", "-u -m aiosmtpd -n -l 127.0.0.1:" & port) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Dim received As New Text.StringBuilder()
         Using smtp As Process = Process.Start(info)

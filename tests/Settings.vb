@@ -12,6 +12,14 @@ Public Module Settings
         Loop
     End Sub
 
+    ''' <summary>A loopback port that nothing listens on now.</summary>
+    Public Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
+
     Public Function PortOpen(ByVal port As Integer) As Boolean
         Try
             Using c As New Net.Sockets.TcpClient("127.0.0.1", port)
