@@ -45,6 +45,18 @@ Public Class InterfaceTests
     End Sub
 
     <Fact>
+    Public Sub TextBoxMenuOpensWhateverTheClipboardHolds()
+        Using form As New Tray.SettingsFrm()
+            form.Show()
+            Dim menu As ContextMenu = form.DiskThresholdTextBox.ContextMenu
+            Dim hidden = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            GetType(ContextMenu).GetField("src_control", hidden).SetValue(menu, form.DiskThresholdTextBox)
+            GetType(ContextMenu).GetMethod("OnPopup", hidden).Invoke(menu, {EventArgs.Empty})
+            Assert.Equal(Clipboard.ContainsText(), menu.MenuItems(4).Enabled) ' Paste; a fresh display's clipboard is empty
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ImportBringsBackTheExportedGroups()
         Dim file As String = IO.Path.GetTempFileName()
         Tray.Main.form3 = New Tray.ImportExport()

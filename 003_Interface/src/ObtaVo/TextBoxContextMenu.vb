@@ -44,7 +44,7 @@ Namespace ObtaVo
             MyBase.MenuItems(7).Enabled = Not (textbox.SelectedText = textbox.Text)
             MyBase.MenuItems(2).Enabled = (textbox.SelectionLength > 0)
             MyBase.MenuItems(3).Enabled = (textbox.SelectionLength > 0)
-            MyBase.MenuItems(4).Enabled = Clipboard.GetDataObject().GetDataPresent(GetType(String))
+            MyBase.MenuItems(4).Enabled = Clipboard.ContainsText()
             MyBase.MenuItems(5).Enabled = (textbox.SelectionLength > 0)
         End Sub
 
