@@ -64,8 +64,8 @@ Public Class ServiceController
         If Running() Then Throw New InvalidOperationException("An instance of the service is already running.")
         Dim host As String = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(exe)), "StubServers.exe")
         Dim info As New ProcessStartInfo("mono", """" & host & """ servicehost """ & exe & """") With {.UseShellExecute = False}
-        Process.Start(info)
-        WaitFor(AddressOf Running, "start " & name)
+        Dim hostProcess As Process = Process.Start(info)
+        WaitFor(Function() Running() OrElse hostProcess.HasExited, "start " & name) ' a service whose start fails stops
     End Sub
 
     Public Sub [Stop]()

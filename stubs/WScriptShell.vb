@@ -36,9 +36,15 @@ Public Class WScriptShell
         End Using
     End Sub
 
+    ''' <summary>A path that ends in a backslash names a key, which is deleted (it must have no subkeys).</summary>
     Public Sub RegDelete(ByVal path As String)
         Dim key As String = Nothing, name As String = Nothing
-        Using k As RegistryKey = Split(path, key, name).OpenSubKey(key, True)
+        Dim root As RegistryKey = Split(path, key, name)
+        If name = "" Then
+            root.DeleteSubKey(key)
+            Return
+        End If
+        Using k As RegistryKey = root.OpenSubKey(key, True)
             If k Is Nothing Then Throw New ArgumentException("Unable to remove registry key """ & path & """.")
             k.DeleteValue(name)
         End Using

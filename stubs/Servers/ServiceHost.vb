@@ -1,7 +1,8 @@
 ' Stand-in for the Windows service manager's side of a service process: loads a service exe, creates its
-' ServiceBase class and calls OnStart, then carries out what ServiceController (stubs/ServiceController.vb)
-' sends through the control folder: OnCustomCommand(n) for a custom command, OnStop then exit for stop
-' (also on SIGTERM or SIGINT). <folder>/<name>.pid says the service is running.
+' ServiceBase class and calls OnStart (one that throws goes to the event log, as ServiceBase writes it, and
+' ends the host), then carries out what ServiceController (stubs/ServiceController.vb) sends through the
+' control folder: OnCustomCommand(n) for a custom command, OnStop then exit for stop (also on SIGTERM or
+' SIGINT). <folder>/<name>.pid says the service is running.
 Imports System.IO
 Imports System.Reflection
 Imports System.ServiceProcess
@@ -9,13 +10,16 @@ Imports Mono.Unix
 Imports Mono.Unix.Native
 
 Module ServiceHost
-    Private Sub Invoke(ByVal service As ServiceBase, ByVal method As String, ParamArray ByVal args As Object())
+    ''' <summary>Calls the method; returns what it threw, or Nothing.</summary>
+    Private Function Invoke(ByVal service As ServiceBase, ByVal method As String, ParamArray ByVal args As Object()) As Exception
         Try
             service.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(service, args)
+            Return Nothing
         Catch ex As TargetInvocationException
             Console.Error.WriteLine(method & ": " & ex.InnerException.ToString())
+            Return ex.InnerException
         End Try
-    End Sub
+    End Function
 
     Function Run(ByVal exePath As String) As Integer
         Dim asm As Assembly = Assembly.LoadFrom(Path.GetFullPath(exePath))
@@ -31,7 +35,12 @@ Module ServiceHost
             End Sub) With {.IsBackground = True}
         signals.Start()
 
-        Invoke(service, "OnStart", New Object() {New String() {}})
+        Dim failure As Exception = Invoke(service, "OnStart", New Object() {New String() {}})
+        If failure IsNot Nothing Then
+            ' As ServiceBase does when OnStart throws: the failure goes to the event log and the service does not run.
+            If service.AutoLog Then EventLog.WriteEntry(service.ServiceName, "Service cannot be started. " & failure.ToString(), EventLogEntryType.Error)
+            Return 1
+        End If
         File.WriteAllText(pidFile, Process.GetCurrentProcess().Id.ToString())
         Console.WriteLine(service.ServiceName & " started")
         Try

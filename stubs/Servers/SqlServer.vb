@@ -362,7 +362,7 @@ Module SqlServer
                 m = Regex.Match(sql, "^SELECT\s+count\(\*\)\s+AS\s+(\w+)\s+FROM\s+\[sysobjects\]\s+WHERE\s+name\s*=\s*'((?:[^']|'')*)'$", RegexOptions.IgnoreCase)
                 If m.Success Then
                     Dim count As Integer = If(IO.File.Exists(TableFile(database, m.Groups(2).Value.Replace("''", "'"))), 1, 0)
-                    t.B(&H81) : t.U16(1) : t.I32(0) : t.U16(0) : t.B(&H26, 4) : t.BVarChar(m.Groups(1).Value)
+                    t.B(&H81) : t.U16(1) : t.I32(0) : t.U16(1) : t.B(&H26, 4) : t.BVarChar(m.Groups(1).Value) ' one nullable INTN column
                     t.B(&HD1, 4) : t.I32(count)
                     Return 1
                 End If
