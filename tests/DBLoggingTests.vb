@@ -54,6 +54,17 @@ Public Class DBLoggingTests
         Assert.Equal("Connection failed", wrong.TestConnection())
         Assert.Contains("18456", wrong.ErrorLog)
         Assert.Equal("OK", sql.Logging().TestConnection())
+
+        Using conn As New SqlConnection("User Id=sa;Password=Secret1;Data Source=127.0.0.1," & sql.Port)
+            conn.Open()
+            Call New SqlCommand("CREATE DATABASE [HMNoTables]", conn).ExecuteNonQuery()
+        End Using
+        Dim update As DBLogging.MSSQLLogging = sql.Logging()
+        update.Database = "HMNoTables"
+        Dim result As String = Nothing
+        Assert.Equal(5, Answering(Windows.Forms.DialogResult.Yes, Sub() result = update.TestConnection()).Count) ' one question a missing table
+        Assert.Equal("OK", result)
+        Assert.Equal(5, IO.Directory.GetFiles(IO.Path.Combine(sql.Data, "hmnotables")).Length)
     End Sub
 
     <Fact>

@@ -78,7 +78,7 @@ Public Class MSSQLLogging
         ' T-SQL statement for setting the new default database.
         sUseData = "USE " & QuoteDBName(database_name)
         ' The CREATE TABLE statements below name no database, so the USE has to run first on this
-        ' same connection for the tables to land in the new database.
+        ' same connection for the tables to land in the new database; if it fails, none is created.
         Try
             cmd.Connection = SQLConn
             cmd.CommandText = sUseData
@@ -87,6 +87,7 @@ Public Class MSSQLLogging
         Catch ex As SqlException
             MsgBox("Use database fail" & Chr(13) & Chr(10) & ex.Message, MsgBoxStyle.Critical, "HealthMonitor Interface")
             LastLog = ex.ToString
+            Exit Sub
         End Try
         ' T-SQL statement for creating a new table.
         sCreateData = SQLCreate_CheckCPUTable
@@ -239,9 +240,8 @@ Public Class MSSQLLogging
                 cmd.CommandText = sCreateData
                 cmd.ExecuteNonQuery()
                 Generic.TextFileLogging(Now & vbCrLf & "Update DB schema..." & vbCrLf & "Action: " & Action & vbCrLf & sCreateData & vbCrLf & "-----------------")
-                ' The connection is closed on success, and the Catch below closes it on failure
-                ' too.
-                SQLConn.Close()
+                ' The connection stays open for the caller's next table check; the Catch below
+                ' closes it on failure.
             End If
         Catch ex As Exception
             If SQLConn.State = 1 Then
@@ -298,7 +298,8 @@ Public Class MSSQLLogging
 
     Public ReadOnly Property ErrorLog() As String
         Get
-            ' Holds only the most recent exception text. Nothing here ever clears it.
+            ' Holds only the most recent exception text. Only TestConnection clears it, before it
+            ' creates a database.
             Return LastLog
         End Get
     End Property
@@ -326,12 +327,13 @@ Public Class MSSQLLogging
             If Not CheckDBExistance(SQLConn) Then
                 Dim DBCreateAction As MsgBoxResult = MsgBox("Database doesn't exist, do you want to create it now ?", MsgBoxStyle.YesNo, "Healthmonitor")
                 If DBCreateAction = MsgBoxResult.Yes Then
-                    ' CreateDB and CreateTableSchema report failures only through message boxes
-                    ' and LastLog, so this branch returns "OK" either way.
+                    ' CreateDB and CreateTableSchema report failures through message boxes and
+                    ' LastLog, so LastLog is cleared first and "OK" is returned only if it stays empty.
+                    LastLog = ""
                     CreateDB(SQLConn, Priv_Database)
                     CreateTableSchema(SQLConn, Priv_Database)
                     SQLConn.Close()
-                    TestConnection = "OK"
+                    TestConnection = If(LastLog = "", "OK", "Database doesn't exist")
                     Exit Function
                 Else
                     SQLConn.Close()
@@ -556,16 +558,14 @@ Public Class MSSQLLogging
             End If
 
             WMISourceName = Replace(WMISourceName, "'", "")
-            ' Source and category are limited to 50 characters here, although their columns allow
-            ' 255.
-            If (WMISourceName = "") Or (Len(WMISourceName) > 50) Then
+            If (WMISourceName = "") Or (Len(WMISourceName) > 255) Then '255 = nvarchar
                 Generic.TextFileLogging(Now & vbCrLf & "WMISourceName parameter is invalid" & vbCrLf & "-----------------")
                 Exit Sub
             Else
                 WMISourceName = Replace(WMISourceName, "'", "")
             End If
 
-            If (WMICategoryString = "") Or (Len(WMICategoryString) > 50) Then
+            If (WMICategoryString = "") Or (Len(WMICategoryString) > 255) Then '255 = nvarchar
                 Generic.TextFileLogging(Now & vbCrLf & "WMICategoryString parameter is invalid" & vbCrLf & "-----------------")
                 Exit Sub
             Else
