@@ -51,6 +51,13 @@ Public Class ServiceControlTests
         controller.Stop()
         Assert.Contains(EventMessages(), Function(m) m.StartsWith("Failed to connect to SQL server"))
         Assert.Contains("Stopping HealthMonitor", Settings.ReadLog())
+
+        Settings.WriteAll()
+        Settings.SetValue("CheckDisk", "DiskCheckEnabled", "True")
+        Settings.SetValue("CheckDisk", "DiskCheckTime", "0") ' a timer takes no zero interval
+        controller.Start()
+        Assert.Equal("Stopped", controller.Status.ToString())
+        Assert.Contains(EventMessages(), Function(m) m.StartsWith("Service cannot be started."))
     End Sub
 
     <Fact>

@@ -21,9 +21,28 @@ Public Class ServiceTests
         Assert.Equal("3 Hour", HM.Parameters.NotificationTimeOut)
         Assert.True(HM.Parameters.DiskCheckStatus)
 
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKey("SOFTWARE\HealthMonitor\CheckService\ServiceList")
+        Assert.True(HM.Parameters.readParameters()) ' no service listed
+        Assert.Equal(-1, HM.Parameters.NumOfService)
+        Assert.True([Interface].Parameters.readParameters())
+        Assert.Equal(-1, [Interface].Parameters.NumOfService)
+
         Using k = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\HealthMonitor\CheckCPU", True)
             k.DeleteValue("CPUCheckType")
         End Using
         Assert.False(HM.Parameters.readParameters())
+    End Sub
+
+    <Fact>
+    Public Sub ServiceCommandLeavesADisabledCheckOff()
+        Settings.WriteAll()
+        Assert.True(HM.Parameters.readParameters()) ' the service check is off, every 600 seconds
+        Using service As New HM.HealthMonitor()
+            Dim timer As Timers.Timer = service.CheckServiceTimer
+            GetType(HM.HealthMonitor).GetMethod("OnCustomCommand", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(service, {129})
+            Settings.WaitFor(Function() timer.Interval <> 1)
+            Assert.Equal(600000.0, timer.Interval)
+            Assert.False(timer.Enabled)
+        End Using
     End Sub
 End Class

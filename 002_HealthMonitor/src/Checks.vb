@@ -318,7 +318,7 @@ Module Checks
         Dim CPUValue As String = Nothing
         CheckCPUDynamic = "OK"
         MessageString = "OK"
-        Select Case CPUCheckType
+        Select Case CPUCheckTypePar
             Case "Simple"
                 CheckCPUType = 1
             Case "Medium"
@@ -341,7 +341,7 @@ Module Checks
             CheckCPUDynamic = "Error"
         End If
         If MSSQLEnabled Then
-            MSSQLLoggingObj.Log_CheckCPU(HostName, CInt(CPUValue), CPUCheckType, CheckCPUDynamic)
+            MSSQLLoggingObj.Log_CheckCPU(HostName, CInt(CPUValue), CPUCheckTypePar, CheckCPUDynamic)
         End If
         Return MessageString
     End Function
@@ -402,6 +402,7 @@ Module Checks
         Catch exc As Exception
             TextFileLogging(Now() & vbCrLf & exc.Message & _
                 vbCrLf & exc.ToString & vbCrLf & "-----------------")
+            checkCPUNow = "Check CPU Error at " & Now() & vbCrLf & exc.Message
         End Try
     End Function
     ''' <summary>

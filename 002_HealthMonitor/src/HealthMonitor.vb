@@ -130,7 +130,7 @@ Public Class HealthMonitor
             'Get the hostname of the system
             If Parameters.strComputer = "." Then
                 ' Exceptions here are not caught locally. They reach the Catch in OnStart,
-                ' which skips the registry writes, parameters and timers.
+                ' which ends the start before the registry writes, parameters and timers.
                 GetHostname()
             End If
 
@@ -157,8 +157,8 @@ Public Class HealthMonitor
             'Start the checks timer for each check if enabled
             If Parameters.DiskCheckEnabled Then
                 ' The configured time is in seconds and is converted to milliseconds, so 60
-                ' becomes 60000. A time of zero or less makes Interval throw. The Catch below
-                ' then skips every later timer and the SQL setup.
+                ' becomes 60000. A time of zero or less makes Interval throw, and the Catch below
+                ' then ends the start.
                 CheckDiskTimer.Interval = Parameters.DiskCheckTime * 1000
                 CheckDiskTimer.Enabled = True
             End If
@@ -199,9 +199,10 @@ Public Class HealthMonitor
                 End If
             End If
         Catch ex
-            ' Startup errors go only to the text log, and the service still reports as
-            ' started.
+            ' Startup errors go to the text log and are thrown on, so the service fails to start
+            ' and the service manager reports it.
             TextFileLogging(Now() & vbCrLf & ex.Message & vbCrLf & ex.ToString & vbCrLf & "-----------------")
+            Throw
         End Try
 
     End Sub
@@ -233,11 +234,11 @@ Public Class HealthMonitor
 
     Private Sub CheckServiceTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles CheckServiceTimer.Elapsed
         'If the check was requested on demand (interval of 1), restore
-        'the configured interval and restart the timer
+        'the configured interval and restart the timer if the check is enabled
         If CheckServiceTimer.Interval = 1 Then
             CheckServiceTimer.Stop()
             CheckServiceTimer.Interval = Parameters.ServiceCheckTime * 1000
-            CheckServiceTimer.Start()
+            If Parameters.ServiceCheckEnabled Then CheckServiceTimer.Start()
         End If
         SubmitCheckServices()
 

@@ -35,7 +35,7 @@ Module Notifications
             f.Close()
         Catch ex As Exception
             MessageString = ex.Message & vbCrLf & "-----------------" & vbCrLf & ex.ToString
-            EventLogNotification(MessageString, "high")
+            EventLogNotification(MessageString, "High")
         End Try
     End Function
     Public Function EMailNotification(ByVal Subject, ByVal MessageString, ByVal Priority)
@@ -70,7 +70,7 @@ Module Notifications
             TextFileLogging(Now & vbCrLf & "Failed to send mail" & vbCrLf & ex.Message)
             ' By this point MessageString holds the HTML-wrapped body, so the event log gets
             ' markup.
-            EventLogNotification("Failed to send mail" & vbCrLf & MessageString, "high")
+            EventLogNotification("Failed to send mail" & vbCrLf & MessageString, "High")
         End Try
     End Function
     Public Function NETSENDNotification(ByVal Subject, ByVal MessageString, ByVal Priority)
@@ -84,7 +84,7 @@ Module Notifications
             Shell("net send " & Parameters.NotificationNETSENDReceiver & " """ & Replace(CStr(Subject), """", "") & ": " & MessageString & """", AppWinStyle.Hide)
         Catch ex As Exception
             TextFileLogging(Now & vbCrLf & "Failed to NET SEND message" & vbCrLf & ex.Message)
-            EventLogNotification("Failed to NET SEND message" & vbCrLf & MessageString, "high")
+            EventLogNotification("Failed to NET SEND message" & vbCrLf & MessageString, "High")
         End Try
     End Function
     Public Function TextFileLogging(ByVal MessageString)
@@ -96,7 +96,7 @@ Module Notifications
             f.Close()
         Catch ex As Exception
             MessageString = ex.Message & vbCrLf & "-----------------" & vbCrLf & ex.ToString
-            EventLogNotification(MessageString, "high")
+            EventLogNotification(MessageString, "High")
         End Try
     End Function
 

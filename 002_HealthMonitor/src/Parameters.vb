@@ -131,6 +131,7 @@ Module Parameters
                 EventFilters(0, i) = objRegistryKey.GetValue(strKeyPath)
                 i = i + 1
             Next
+            objRegistryKey.Close()
         End If
         ' END Event Log Check Parameters --------------------------------------------------------
 
@@ -142,8 +143,9 @@ Module Parameters
         objWMIService = GetObject("winmgmts:root\default:StdRegProv")
         Call objWMIService.EnumValues(-2147483646, "SOFTWARE\HealthMonitor\CheckService\ServiceList", ServiceChild)
         ' Service Child -------------------------------------------------------------------
+        ' EnumValues gives Nothing for a key with no values, which is read as an empty list.
         i = 0
-        For Each strKeyPath In ServiceChild
+        For Each strKeyPath In If(ServiceChild, New String() {})
             ' ServiceArray has 151 columns, so a 152nd service value raises and ends the read with
             ' False.
             ServiceArray(1, i) = strKeyPath
@@ -173,6 +175,7 @@ Module Parameters
         Return True
 
 Err1:
+        If Not objRegistryKey Is Nothing Then objRegistryKey.Close()
         Return False
     End Function
     ''' <summary>

@@ -128,6 +128,7 @@ Module Parameters
                 EventFilters(0, i) = objsubkey.GetValue(msnotinlist)
                 i = i + 1
             Next
+            objsubkey.Close()
         End If
 
         ServiceCheckTime = scriptObj.RegRead ("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceCheckTime")
@@ -138,8 +139,8 @@ Module Parameters
 
         i = 0
         ' ServiceArray has 151 columns, so more than 151 values in ServiceList raises an index
-        ' error and the function returns False.
-        For Each msnotinlist In retkeys
+        ' error and the function returns False. No values give Nothing, read as an empty list.
+        For Each msnotinlist In If(retkeys, New String() {})
             ServiceArray(1, i) = msnotinlist
             ServiceArray(0, i) = scriptObj.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceList\" & msnotinlist)
             i = i + 1
@@ -168,7 +169,7 @@ Module Parameters
         Return True
 
 ErrHandler:
-
+        If Not objsubkey Is Nothing Then objsubkey.Close()
         Return False
 
     End Function
@@ -224,7 +225,7 @@ ErrHandler:
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckDisk\DiskCheckType", DiskCheckType)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckDisk\DiskCheckTime", DiskCheckTime)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckDisk\DiskCheckEnabled", DiskCheckEnabled)
-        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckDisk\DiskCheckStatus", DiskCheckStatus)
+        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckDisk\CheckStatus", DiskCheckStatus)
 
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckTime", EventCheckTime)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckEnabled", EventCheckEnabled)
@@ -282,19 +283,19 @@ ErrHandler:
         Next
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceCheckTime", ServiceCheckTime)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceCheckEnabled", ServiceCheckEnabled)
-        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceCheckStatus", ServiceCheckStatus)
+        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckService\CheckStatus", ServiceCheckStatus)
 
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckCPU\CPUThreshold", CPUThreshold)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckCPU\CPUCheckType", CPUCheckType)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckCPU\CPUCheckTime", CPUCheckTime)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckCPU\CPUCheckEnabled", CPUCheckEnabled)
-        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckCPU\CPUCheckStatus", CPUCheckStatus)
+        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckCPU\CheckStatus", CPUCheckStatus)
 
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckMemory\MemoryThreshold", MemoryThreshold)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckMemory\MemoryCheckType", MemoryCheckType)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckMemory\MemoryCheckTime", MemoryCheckTime)
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckMemory\MemoryCheckEnabled", MemoryCheckEnabled)
-        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckMemory\MemoryCheckStatus", MemoryCheckStatus)
+        WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\CheckMemory\CheckStatus", MemoryCheckStatus)
 
         WriteOk = WriteOk And WriteStringValue("HKLM\SOFTWARE\HealthMonitor\General\CheckUpdateOnStartup", CheckUpdateOnStartup)
 
