@@ -42,6 +42,11 @@ Public Class InterfaceTests
             form.ApplyButton.PerformClick()
             Assert.False(RunEntryExists())
         End Using
+
+        Settings.SetValue("CheckEvent\Filters", "", "default") ' the key's unnamed value
+        Assert.True(Tray.RegFunctions.deleteValues("SOFTWARE\HealthMonitor\CheckEvent\Filters"))
+        Assert.True(Tray.RegFunctions.ExistKey("SOFTWARE\HealthMonitor\CheckEvent\Filters"))
+        Assert.Equal(0, Tray.RegFunctions.CountSubKey("SOFTWARE\HealthMonitor\CheckEvent\Filters"))
     End Sub
 
     <Fact>
@@ -83,6 +88,16 @@ Public Class InterfaceTests
         Assert.Equal("1", Tray.Parameters.NotificationRule)
         Assert.Equal(77.0, Tray.Parameters.CPUThreshold)
         Assert.True(Tray.Main.form1.ApplyButton.Enabled)
+        Tray.Main.form1.Close()
+
+        Tray.Main.form3 = New Tray.ImportExport()
+        import = Tray.Main.form3
+        import.Show()
+        Answering(DialogResult.Cancel, Sub() import.RadioButton2.Checked = True) ' no file chosen yet
+        Tray.Parameters.DiskThreshold = 55
+        import.OpenFileDialog1.FileName = file ' chosen in the dialog that the button opens
+        Assert.Contains("Import complete, please save the settings using Apply button", Answering(DialogResult.OK, AddressOf import.Button1.PerformClick))
+        Assert.Equal(10.0, Tray.Parameters.DiskThreshold)
         Tray.Main.form1.Close()
     End Sub
 End Class
@@ -151,6 +166,17 @@ Public Class TrayTests
         Assert.Equal({"Service already stopped !"}, Answering(DialogResult.OK, Sub() Click("Stop")))
         Tray.Main.myController = New ServiceController("NotInstalled")
         Assert.Equal({"HealthMonitor service is not installed or the service is disbaled !"}, Answering(DialogResult.OK, Sub() Click("Start")))
+
+        Dim menu As New ContextMenu(Enumerable.Range(0, 7).Select(Function(i) New MenuItem()).ToArray())
+        Dim icon = CType(GetType(Tray.Main).GetField("notifyIcon", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), ZalveNia.Windows.Forms.NotifyIcon)
+        icon.ContextMenu = menu
+        icon.Visible = True
+        Tray.Main.ShowMenu(menu, EventArgs.Empty)
+        Assert.True(menu.MenuItems(0).Enabled) ' Start, which tells that the service is not installed
+        Assert.False(menu.MenuItems(1).Enabled)
+        Click("&Exit")
+        Application.DoEvents() ' takes the quit message, which no message loop waits for here
+        Assert.False(icon.Visible)
     End Sub
 
     <Fact>

@@ -30,6 +30,7 @@ Module CheckForUpdate
 
     'Retrieve web page
     Private Function GetPage() As String
+        Dim sock As Socket = Nothing
         Try
             Dim server As String
             Dim port As Integer
@@ -51,7 +52,7 @@ Module CheckForUpdate
             Dim recvStr As String
 
 
-            Dim sock As Socket = ConnectSocket(server, port)
+            sock = ConnectSocket(server, port)
 
             ' This text is not XML, so LoadXml in ParseResult fails and its message is shown.
             If (sock Is Nothing) Then
@@ -80,6 +81,8 @@ Module CheckForUpdate
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal + MsgBoxStyle.Exclamation, "Healthmonitor")
             Exit Function
+        Finally
+            If Not sock Is Nothing Then sock.Close()
         End Try
 
     End Function

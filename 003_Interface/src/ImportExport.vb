@@ -82,7 +82,8 @@ Public Class ImportExport
         Else
             If ImportFile = "" Then
                 OpenFileDialog1.ShowDialog()
-                If ImportFile <> "" Then
+                ' The file chosen here ticks its groups, as when it is chosen on switching to Import.
+                If ImportFile <> "" AndAlso ConfigFileIsValid(ImportFile) Then
                     ImportParameters(ImportFile)
                 End If
             Else
@@ -324,10 +325,11 @@ Public Class ImportExport
     ''' ImportParameters, or the values cannot be imported back.
     ''' </summary>
     Private Function ExportParameters(ByVal FileName As String) As Boolean 'You must pass the Fullpath
+        Dim writer As System.Xml.XmlTextWriter = Nothing
         Try
             ' The file is created at the given full path, replacing any existing file with that
             ' name.
-            Dim writer As New System.Xml.XmlTextWriter(FileName, System.Text.Encoding.UTF8)
+            writer = New System.Xml.XmlTextWriter(FileName, System.Text.Encoding.UTF8)
             writer.Formatting = Xml.Formatting.Indented
             writer.Indentation = 2
             writer.IndentChar = Chr(32)
@@ -493,6 +495,8 @@ Public Class ImportExport
             ' user can retry.
             Me.Close()
         Catch ex As Exception
+            ' The file is released, so a retry can write it again.
+            If Not writer Is Nothing Then writer.Close()
             MsgBox(ex.ToString, MsgBoxStyle.Exclamation, "Healthmonitor")
             Exit Function
         End Try

@@ -137,11 +137,17 @@ Module Main
     '
     Public Sub ShowMenu(ByVal sender As Object, ByVal e As System.EventArgs) Handles cntMenu.Popup
         ' make sure the Service Monitor is enable before starting 
-        myController.Refresh()
+        ' A service that is not installed counts as stopped, so Start stays on to tell the user.
+        Dim ServiceRunning As Boolean
+        Try
+            myController.Refresh()
+            ServiceRunning = myController.Status.ToString = "Running"
+        Catch ex As System.InvalidOperationException
+        End Try
         ' Index 2 is the separator, so indices 0, 1 and 3 to 6 are Start, Stop and the four check
         ' items only while the AddRange order below stays as it is; reordering that array changes
         ' which items get enabled here.
-        If myController.Status.ToString = "Running" Then
+        If ServiceRunning Then
             notifyIcon.ContextMenu.MenuItems(0).Enabled = False
             notifyIcon.ContextMenu.MenuItems(1).Enabled = True
             If Parameters.DiskCheckEnabled Then notifyIcon.ContextMenu.MenuItems(3).Enabled = True Else notifyIcon.ContextMenu.MenuItems(3).Enabled = False
@@ -269,14 +275,18 @@ Module Main
                 form2.Show()
                 form2.Focus()
             Case "&Exit"
-                myController.Refresh()
-                If myController.Status.ToString = "Running" Then
-                    Dim rslt As MsgBoxResult
-                    rslt = MsgBox("Do you want also to stop the HealthMonitor Service ?", MsgBoxStyle.YesNo, "HealthMonitor Interface Notification")
-                    If rslt = MsgBoxResult.Yes Then
-                        myController.Stop()
+                ' The program exits even when the service is not installed or does not stop.
+                Try
+                    myController.Refresh()
+                    If myController.Status.ToString = "Running" Then
+                        Dim rslt As MsgBoxResult
+                        rslt = MsgBox("Do you want also to stop the HealthMonitor Service ?", MsgBoxStyle.YesNo, "HealthMonitor Interface Notification")
+                        If rslt = MsgBoxResult.Yes Then
+                            myController.Stop()
+                        End If
                     End If
-                End If
+                Catch ex As Exception
+                End Try
                 ' Hiding the icon before exiting keeps a stale icon from lingering in the tray.
                 notifyIcon.Visible = False
                 Application.Exit()

@@ -27,18 +27,18 @@ Module RegFunctions
             Dim subKeyNames As Object
             ' A missing key makes OpenSubKey return Nothing, so the next line throws and the
             ' function returns False and logs.
-            regkey = Registry.LocalMachine.OpenSubKey(KeyName, False)
+            regkey = Registry.LocalMachine.OpenSubKey(KeyName, True)
             rn = regkey.GetValueNames
             subKeyNames = regkey.ValueCount
-            Dim Shell As Object = CreateObject("Wscript.Shell")
             ' Names are read before any deletion, and the index runs from ValueCount - 1 down to
             ' 0, so every value captured at the start is tried once.
             While subKeyNames > 0
                 subKeyNames = subKeyNames - 1
-                ' The path has no trailing backslash, so RegDelete treats the last part as a value
-                ' name, not a key.
-                Shell.RegDelete("HKLM\" & KeyName & "\" & rn(subKeyNames))
+                ' The key's unnamed (default) value has the name "", which DeleteValue takes too;
+                ' the key itself stays.
+                regkey.DeleteValue(rn(subKeyNames))
             End While
+            regkey.Close()
 
         Catch excpt As Exception
             deleteValues = False
@@ -68,6 +68,7 @@ Module RegFunctions
             If regKeyValue.GetValue(KeyValue) Is Nothing Then
                 ExistValue = False
             End If
+            regKeyValue.Close()
         Catch excpt As Exception
             ExistValue = False
         End Try
@@ -79,6 +80,8 @@ Module RegFunctions
             regkey = Registry.LocalMachine.OpenSubKey(KeyName, False)
             If regkey Is Nothing Then
                 ExistKey = False
+            Else
+                regkey.Close()
             End If
         Catch excpt As Exception
             ExistKey = False
@@ -108,6 +111,7 @@ Module RegFunctions
             Else
                 ReadValue = regKeyValue.GetValue(KeyValue)
             End If
+            regKeyValue.Close()
         Catch excpt As Exception
             ReadValue = "#False#"
         End Try
@@ -120,6 +124,7 @@ Module RegFunctions
             regkey = Registry.LocalMachine.OpenSubKey(KeyName, False)
             ' This counts values, not subkeys. A missing key and a key with no values both give 0.
             CountSubKey = regkey.ValueCount
+            regkey.Close()
         Catch excpt As Exception
             CountSubKey = 0
         End Try
