@@ -168,7 +168,7 @@ Public Class TrayTests
         Assert.Equal({"HealthMonitor service is not installed or the service is disbaled !"}, Answering(DialogResult.OK, Sub() Click("Start")))
 
         Dim menu As New ContextMenu(Enumerable.Range(0, 7).Select(Function(i) New MenuItem()).ToArray())
-        Dim icon = CType(GetType(Tray.Main).GetField("notifyIcon", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), ZalveNia.Windows.Forms.NotifyIcon)
+        Dim icon = CType(GetType(Tray.Main).GetField("notifyIcon", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), NotifyIcon)
         icon.ContextMenu = menu
         icon.Visible = True
         Tray.Main.ShowMenu(menu, EventArgs.Empty)

@@ -7,7 +7,7 @@ Module Main
     ' The NotifyIcon and its context menu.
     '
     Dim gMenu As New MsdnMag.GraphicMenu()
-    Dim notifyIcon As New ZalveNia.Windows.Forms.NotifyIcon()
+    Dim notifyIcon As New System.Windows.Forms.NotifyIcon()
     Friend WithEvents cntMenu As System.Windows.Forms.ContextMenu
     Friend WithEvents mnuItem1 As System.Windows.Forms.MenuItem
     Friend WithEvents mnuItem2 As System.Windows.Forms.MenuItem
