@@ -62,7 +62,7 @@ Public Class MSSQLLogging
 
             ' Failures go only to a message box and LastLog, and the caller carries on with
             ' CreateTableSchema either way.
-            MsgBox("Create Database fail" & Chr(13) & Chr(10) & ex.Message, MsgBoxStyle.Critical, "HealthMonitor Interface")
+            MsgBox("Create Database fail" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "HealthMonitor Interface")
             LastLog = ex.ToString
         End Try
     End Sub
@@ -71,8 +71,8 @@ Public Class MSSQLLogging
         Dim cmd As New SqlCommand()
         Dim sCreateData As String
         Dim sUseData As String
-        ' 1 is ConnectionState.Open. The connection is opened only when it is not already open.
-        If SQLConn.State <> 1 Then
+        ' The connection is opened only when it is not already open.
+        If SQLConn.State <> ConnectionState.Open Then
             SQLConn.Open()
         End If
         ' T-SQL statement for setting the new default database.
@@ -85,7 +85,7 @@ Public Class MSSQLLogging
             cmd.ExecuteNonQuery()
 
         Catch ex As SqlException
-            MsgBox("Use database fail" & Chr(13) & Chr(10) & ex.Message, MsgBoxStyle.Critical, "HealthMonitor Interface")
+            MsgBox("Use database fail" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "HealthMonitor Interface")
             LastLog = ex.ToString
             Exit Sub
         End Try
@@ -106,7 +106,7 @@ Public Class MSSQLLogging
             cmd.ExecuteNonQuery()
             MsgBox("DB structures created succesfully !", MsgBoxStyle.Information, "Healthmonitor")
         Catch ex As SqlException
-            MsgBox("Failed to create DB Structure" & Chr(13) & Chr(10) & ex.Message, MsgBoxStyle.Critical, "HealthMonitor Interface")
+            MsgBox("Failed to create DB Structure" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "HealthMonitor Interface")
             LastLog = ex.ToString
         End Try
     End Sub
@@ -147,7 +147,7 @@ Public Class MSSQLLogging
     Private Sub CheckIfDBNeedUpdate(ByVal SQLConn As SqlConnection)
         Try
             Dim cmd As New SqlCommand()
-            If SQLConn.State <> 1 Then
+            If SQLConn.State <> ConnectionState.Open Then
                 SQLConn.Open()
             End If
             Dim reader As SqlDataReader
@@ -219,7 +219,7 @@ Public Class MSSQLLogging
         Dim cmd As New SqlCommand()
         Dim sCreateData As String
         Try
-            If SQLConn.State <> 1 Then
+            If SQLConn.State <> ConnectionState.Open Then
                 SQLConn.Open()
             End If
             ' T-SQL statement for setting the new default database.
@@ -244,7 +244,7 @@ Public Class MSSQLLogging
                 ' closes it on failure.
             End If
         Catch ex As Exception
-            If SQLConn.State = 1 Then
+            If SQLConn.State = ConnectionState.Open Then
                 SQLConn.Close()
             End If
             Generic.TextFileLogging(Now & vbCrLf & ex.Message & vbCrLf & ex.ToString & vbCrLf & "-----------------")
@@ -434,7 +434,7 @@ Public Class MSSQLLogging
             sCreateData = "INSERT INTO " & QuoteDBName(Priv_Database) & ".[dbo].[CheckCPU]([WMIComputerName], [WMILoadPercentage], [CheckType], [CheckResult], [CheckDate]) VALUES(@WMIComputerName, @WMILoadPercentage, @CheckType, @CheckResult, GETDATE() )"
             ' This opens the connection only if StartConn has not already done so or it has since
             ' closed.
-            If SQLConn1.State <> 1 Then
+            If SQLConn1.State <> ConnectionState.Open Then
                 SQLConn1.Open()
             End If
             cmd.Connection = SQLConn1
@@ -495,7 +495,7 @@ Public Class MSSQLLogging
             End If
 
             sCreateData = "INSERT INTO " & QuoteDBName(Priv_Database) & ".[dbo].[CheckDisk]([WMIComputerName], [WMIDeviceID], [WMIFreeSpace], [WMISize], [WMIPercentage], [CheckResult], [CheckDate]) VALUES(@WMIComputerName, @WMIDeviceID, @WMIFreeSpace, @WMISize, @WMIPercentage, @CheckResult, GETDATE() )"
-            If SQLConn2.State <> 1 Then
+            If SQLConn2.State <> ConnectionState.Open Then
                 SQLConn2.Open()
             End If
             cmd.Connection = SQLConn2
@@ -584,7 +584,7 @@ Public Class MSSQLLogging
             WMIMessage = Replace(WMIMessage, "'", "")
 
             sCreateData = "INSERT INTO " & QuoteDBName(Priv_Database) & ".[dbo].[CheckEvent]([WMILogFile], [WMIRecordNumber], [WMIType], [WMITimeGenerated], [WMISourceName], [WMICategorystring], [WMIEventCode], [WMIUser], [WMIComputerName], [WMIMessage], [CheckDate]) VALUES(@WMILogFile, @WMIRecordNumber, @WMIType, @WMITimeGenerated, @WMISourceName, @WMICategoryString, @WMIEventCode, @WMIUser, @WMIComputerName, @WMIMessage, GETDATE() )"
-            If SQLConn3.State <> 1 Then
+            If SQLConn3.State <> ConnectionState.Open Then
                 SQLConn3.Open()
             End If
             cmd.Connection = SQLConn3
@@ -638,7 +638,7 @@ Public Class MSSQLLogging
             End If
 
             sCreateData = "INSERT INTO " & QuoteDBName(Priv_Database) & ".[dbo].[CheckMemory]([WMIComputerName], [WMIFreePhisicalMemory], [WMIPercentage], [CheckResult], [CheckDate]) VALUES(@WMIComputerName, @WMIFreePhisicalMemory, @WMIPercentage, @CheckResult, GETDATE() )"
-            If SQLConn4.State <> 1 Then
+            If SQLConn4.State <> ConnectionState.Open Then
                 SQLConn4.Open()
             End If
             cmd.Connection = SQLConn4
@@ -691,7 +691,7 @@ Public Class MSSQLLogging
             End If
 
             sCreateData = "INSERT INTO " & QuoteDBName(Priv_Database) & ".[dbo].[CheckService]([WMIComputerName], [ServiceName],[ServiceStatus], [CheckResult], [CheckDate]) VALUES(@WMIComputerName, @ServiceName, @ServiceStatus, @CheckResult, GETDATE() )"
-            If SQLConn5.State <> 1 Then
+            If SQLConn5.State <> ConnectionState.Open Then
                 SQLConn5.Open()
             End If
             cmd.Connection = SQLConn5

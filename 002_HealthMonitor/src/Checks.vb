@@ -47,8 +47,8 @@ Module Checks
                         Else
                             MessageString = MessageString & "________________________________________________" & vbCrLf
                         End If
-                        MessageString = MessageString & "DriveType: " & Chr(9) & "Local hard disk." & vbCrLf & _
-                                        "Drive " & objDisk.DeviceID & vbCrLf & "File System: " & Chr(9) & _
+                        MessageString = MessageString & "DriveType: " & vbTab & "Local hard disk." & vbCrLf & _
+                                        "Drive " & objDisk.DeviceID & vbCrLf & "File System: " & vbTab & _
                                         objDisk.FileSystem & vbCrLf & _
                                         "Drive Size = " & Int(objDiskSize) & "Mb" & vbCrLf & _
                                         "Current free space = " & Int(objDiskFreeSpaceMB) & " Mb" & _
@@ -65,8 +65,8 @@ Module Checks
                         Else
                             MessageString = MessageString & "________________________________________________" & vbCrLf
                         End If
-                        MessageString = MessageString & "DriveType: " & Chr(9) & "Local hard disk." & vbCrLf & _
-                                        "Drive " & objDisk.DeviceID & vbCrLf & "File System: " & Chr(9) & _
+                        MessageString = MessageString & "DriveType: " & vbTab & "Local hard disk." & vbCrLf & _
+                                        "Drive " & objDisk.DeviceID & vbCrLf & "File System: " & vbTab & _
                                         objDisk.FileSystem & vbCrLf & _
                                         "Drive Size = " & Int(objDiskSize) & "Mb" & vbCrLf & _
                                         "Current free space = " & Int(objDiskFreeSpaceMB) & " Mb" & _
@@ -292,8 +292,8 @@ Module Checks
                     Else
                         MessageString = MessageString & "------------------------------------------------" & vbCrLf
                     End If
-                    MessageString = MessageString & "Service Name: " & Chr(9) & objService.displayname & _
-                    vbCrLf & "   Status: " & Chr(9) & objService.State & vbCrLf
+                    MessageString = MessageString & "Service Name: " & vbTab & objService.displayname & _
+                    vbCrLf & "   Status: " & vbTab & objService.State & vbCrLf
                 End If
                 If MSSQLEnabled Then
                     MSSQLLoggingObj.Log_CheckService(HostName, CStr(objService.displayname), CStr(objService.State), ServiceStatus)

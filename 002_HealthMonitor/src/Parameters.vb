@@ -139,9 +139,8 @@ Module Parameters
         ServiceCheckEnabled = objShell.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceCheckEnabled")
         ServiceCheckTime = objShell.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceCheckTime")
 
-        ' -2147483646 selects HKEY_LOCAL_MACHINE, matching the HKLM paths read in the loop below.
         objWMIService = GetObject("winmgmts:root\default:StdRegProv")
-        Call objWMIService.EnumValues(-2147483646, "SOFTWARE\HealthMonitor\CheckService\ServiceList", ServiceChild)
+        Call objWMIService.EnumValues(RegistryHive.LocalMachine, "SOFTWARE\HealthMonitor\CheckService\ServiceList", ServiceChild)
         ' Service Child -------------------------------------------------------------------
         ' EnumValues gives Nothing for a key with no values, which is read as an empty list.
         i = 0

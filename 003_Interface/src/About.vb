@@ -11,7 +11,7 @@ Partial Public Class About
     Private Sub About_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Version.Text = "HealthMonitor  Release " + Release
         ' Two CR-LF pairs leave a blank line between the licence note and the support sentence.
-        Label1.Text = "This software is distributed with Open Source Licensing    (http://www.opensource.org)" + ChrW(13) + ChrW(10) + ChrW(13) + ChrW(10) + "If you want to join the project or get support, please go to the following link."
+        Label1.Text = "This software is distributed with Open Source Licensing    (http://www.opensource.org)" + vbCrLf + vbCrLf + "If you want to join the project or get support, please go to the following link."
 
     End Sub
 

@@ -43,7 +43,7 @@ Module CheckForUpdate
 
             ' "Connection: Close" makes the server end the connection, which is what ends the
             ' receive loop below.
-            msg = "GET /cgi-bin/lastrelease.cgi?version=" & Release & " HTTP/1.1" & ChrW(13) & ChrW(10) & "Host: " & server & ChrW(13) & ChrW(10) & "Connection: Close" & ChrW(13) & ChrW(10) & ChrW(13) & ChrW(10)
+            msg = "GET /cgi-bin/lastrelease.cgi?version=" & Release & " HTTP/1.1" & vbCrLf & "Host: " & server & vbCrLf & "Connection: Close" & vbCrLf & vbCrLf
 
             msgBuff = enc.GetBytes(msg)
 
@@ -98,7 +98,7 @@ Module CheckForUpdate
             VersionNumber = n.InnerText
             n = doc.SelectSingleNode("//Details")
             ' "^" in Details stands for a line break.
-            Details = n.InnerText.Replace("^", ChrW(13) + ChrW(10))
+            Details = n.InnerText.Replace("^", vbCrLf)
             n = doc.SelectSingleNode("//URL")
             URL = n.InnerText
 

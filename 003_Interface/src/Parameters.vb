@@ -135,7 +135,7 @@ Module Parameters
         ServiceCheckEnabled = scriptObj.RegRead ("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceCheckEnabled")
 
         WMI = GetObject("winmgmts:root\default:StdRegProv")
-        WMI.EnumValues(-2147483646, "SOFTWARE\HealthMonitor\CheckService\ServiceList", retkeys)
+        WMI.EnumValues(RegistryHive.LocalMachine, "SOFTWARE\HealthMonitor\CheckService\ServiceList", retkeys)
 
         i = 0
         ' ServiceArray has 151 columns, so more than 151 values in ServiceList raises an index
@@ -458,7 +458,7 @@ ErrHandler:
             ' If writing fails, the log is taken as full and the user gets one retry; Cancel or a
             ' second failure returns "".
             If Not WriteEvent9999() Then
-                If MsgBox("Your EventLog File is full, please clear it and then press OK", 1, "Healthmonitor") = MsgBoxResult.Ok Then
+                If MsgBox("Your EventLog File is full, please clear it and then press OK", MsgBoxStyle.OkCancel, "Healthmonitor") = MsgBoxResult.Ok Then
                     If Not WriteEvent9999() Then
                         GetLastTimeGenerated = ""
                         Exit Function
