@@ -46,7 +46,7 @@ Public Class InterfaceTests
         Settings.SetValue("CheckEvent\Filters", "", "default") ' the key's unnamed value
         Assert.True(Tray.RegFunctions.deleteValues("SOFTWARE\HealthMonitor\CheckEvent\Filters"))
         Assert.True(Tray.RegFunctions.ExistKey("SOFTWARE\HealthMonitor\CheckEvent\Filters"))
-        Assert.Equal(0, Tray.RegFunctions.CountSubKey("SOFTWARE\HealthMonitor\CheckEvent\Filters"))
+        Assert.Equal(0, Tray.RegFunctions.CountValues("SOFTWARE\HealthMonitor\CheckEvent\Filters"))
     End Sub
 
     <Fact>

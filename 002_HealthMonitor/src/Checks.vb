@@ -13,7 +13,7 @@ Module Checks
         Dim objDiskPercentage
         Dim DiskStatus As String
         Dim MessageString As String
-        Dim objDiskFreeSpace
+        Dim objDiskUsedSpace
         Dim objCurrentDisk
         Dim objDiskSize
         Dim objDiskFreeSpaceMB
@@ -30,10 +30,10 @@ Module Checks
                 ' FreeSpace and Size come in bytes. Example: 5368709120 / 1024 / 1024 = 5120 MB.
                 objDiskFreeSpaceMB = objDisk.FreeSpace / 1024 / 1024
                 objDiskSize = objDisk.Size / 1024 / 1024
-                objDiskFreeSpace = objDiskSize - objDiskFreeSpaceMB
-                ' objDiskFreeSpace actually holds used MB, so this is percent used. Example: size
-                ' 100000 MB, free 8000 MB gives used 92000 MB and 92.
-                objDiskPercentage = (objDiskFreeSpace / objDiskSize) * 100
+                objDiskUsedSpace = objDiskSize - objDiskFreeSpaceMB
+                ' This is percent used. Example: size 100000 MB, free 8000 MB gives used 92000 MB
+                ' and 92.
+                objDiskPercentage = (objDiskUsedSpace / objDiskSize) * 100
                 If DiskCheckTypePar = "Percentage" Then
                     ' The threshold is the minimum percent free. Threshold 10 flags a disk above
                     ' 90% used, so the 92% example above is reported.
@@ -95,7 +95,7 @@ Module Checks
     ''' It also advances the saved last-event time.
     ''' </summary>
     Public Function checkEvent(ByVal EventCheckLastLogPar As String, ByVal FilteredID(,) As String, ByVal N_Of_Filters As Integer) As String
-        Dim FileHandle As String
+        Dim KeyName As String
         Dim colLogFiles
         Dim objLogFile
         Dim sQueryStringEvent As String = "SELECT * FROM Win32_NTLogEvent "
@@ -109,14 +109,14 @@ Module Checks
         Dim EventMessage As String
         Dim MaxTime As String
         Dim WshShell
-        Dim sQueryString
+        Dim objWMIService
 
         Try
             WshShell = CreateObject("Wscript.Shell")
             ' The Security privilege is needed to read the Security event log.
-            sQueryString = GetObject("winmgmts:{impersonationLevel=impersonate,(Security,Backup)}!\\" _
+            objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate,(Security,Backup)}!\\" _
                                      & HostName & "\root\cimv2")
-            colLogFiles = sQueryString.ExecQuery(sQueryStringEvent)
+            colLogFiles = objWMIService.ExecQuery(sQueryStringEvent)
             MaxTime = EventCheckLastLogPar
 
             For Each objLogFile In colLogFiles
@@ -180,8 +180,8 @@ Module Checks
             If EventCheckLastLogPar < MaxTime Then
                 EventCheckLastLogPar = MaxTime
                 EventCheckLastLog = MaxTime
-                FileHandle = "HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckLastLog"
-                WshShell.RegWrite(FileHandle, EventCheckLastLogPar, "REG_SZ")
+                KeyName = "HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckLastLog"
+                WshShell.RegWrite(KeyName, EventCheckLastLogPar, "REG_SZ")
             End If
 
         Catch exc As Exception
@@ -312,36 +312,36 @@ Module Checks
     ''' </summary>
     Public Function checkCPU(ByVal CPUCheckTypePar As String, ByVal CPUThresholdPar As Long) As String
         Dim MessageString As String
-        Dim CheckCPUDynamic As String
-        Dim CheckCPUType As Integer
+        Dim CPUStatus As String
+        Dim CPUSamples As Integer
         Dim CheckCPUResult As String
         Dim CPUValue As String = Nothing
-        CheckCPUDynamic = "OK"
+        CPUStatus = "OK"
         MessageString = "OK"
         Select Case CPUCheckTypePar
             Case "Simple"
-                CheckCPUType = 1
+                CPUSamples = 1
             Case "Medium"
-                CheckCPUType = 2
+                CPUSamples = 2
             Case "Accurate"
-                CheckCPUType = 3
+                CPUSamples = 3
         End Select
         CheckCPUResult = checkCPUNow(CPUThresholdPar, CPUValue)
         ' Resamples every 5 seconds while the load stays over the threshold. Simple takes one
         ' sample, Medium up to two, Accurate up to three; any OK sample ends the loop. Load is
-        ' reported only if every sample exceeded. A mode not listed leaves CheckCPUType at 0,
+        ' reported only if every sample exceeded. A mode not listed leaves CPUSamples at 0,
         ' giving one sample.
-        While CheckCPUType > 1 And CheckCPUResult <> "OK"
+        While CPUSamples > 1 And CheckCPUResult <> "OK"
             Thread.Sleep(5000)
             CheckCPUResult = checkCPUNow(CPUThresholdPar, CPUValue)
-            CheckCPUType = CheckCPUType - 1
+            CPUSamples = CPUSamples - 1
         End While
         If CheckCPUResult <> "OK" Then
             MessageString = CheckCPUResult
-            CheckCPUDynamic = "Error"
+            CPUStatus = "Error"
         End If
         If MSSQLEnabled Then
-            MSSQLLoggingObj.Log_CheckCPU(HostName, CInt(CPUValue), CPUCheckTypePar, CheckCPUDynamic)
+            MSSQLLoggingObj.Log_CheckCPU(HostName, CInt(CPUValue), CPUCheckTypePar, CPUStatus)
         End If
         Return MessageString
     End Function
@@ -456,7 +456,7 @@ Module Checks
         Dim objMemoryPercentage
         Dim MemoryStatus As String
         Dim MessageString As String
-        Dim objMemoryFreeSpace
+        Dim objMemoryUsedSpace
         Dim objCurrentMemory
         Dim objMemorySize
         Dim objMemoryFreeSpaceMB
@@ -472,8 +472,8 @@ Module Checks
                 ' Both properties are in kilobytes. Example: 8388608 KB / 1024 = 8192 MB.
                 objMemorySize = objMemory.TotalVisibleMemorySize / 1024
                 objMemoryFreeSpaceMB = objMemory.FreePhysicalMemory / 1024
-                objMemoryFreeSpace = objMemorySize - objMemoryFreeSpaceMB
-                objMemoryPercentage = (objMemoryFreeSpace / objMemorySize) * 100
+                objMemoryUsedSpace = objMemorySize - objMemoryFreeSpaceMB
+                objMemoryPercentage = (objMemoryUsedSpace / objMemorySize) * 100
                 If MemoryCheckTypePar = "Percentage" Then
                     ' Same rule as the disk check: the threshold is the minimum percent free. Any
                     ' other mode compares free MB against it.

@@ -288,23 +288,23 @@ Public Class HealthMonitor
     Private Sub SubmitCheckServices()
         Try
             Dim i As Integer
-            Dim z As Integer
+            Dim HasTerm As Integer
             Dim Result As String
             Dim nextFilter As String
             i = 0
             nextFilter = ""
-            z = 0
+            HasTerm = 0
             ' The upper bound is inclusive, so NumOfService is the last index, not the count.
             For i = 0 To Parameters.NumOfService
                 ' Row 0 of ServiceArray holds the "1" enable flag and row 1 holds the display
-                ' name. z marks whether a term has already been added, so only later terms get
+                ' name. HasTerm marks whether a term has already been added, so only later terms get
                 ' " OR ". With enabled names A and B the filter is " DisplayName ='A' OR
                 ' DisplayName='B'". If no service is enabled, the filter stays empty.
-                If Parameters.ServiceArray(0, i) = "1" And z = 1 Then
+                If Parameters.ServiceArray(0, i) = "1" And HasTerm = 1 Then
                     nextFilter = nextFilter & " OR DisplayName='" & EscapeWql(Parameters.ServiceArray(1, i)) & "'"
-                ElseIf Parameters.ServiceArray(0, i) = "1" And z = 0 Then
+                ElseIf Parameters.ServiceArray(0, i) = "1" And HasTerm = 0 Then
                     nextFilter = nextFilter & " DisplayName ='" & EscapeWql(Parameters.ServiceArray(1, i)) & "'"
-                    z = 1
+                    HasTerm = 1
                 Else
                 End If
 

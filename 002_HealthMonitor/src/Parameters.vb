@@ -62,7 +62,7 @@ Module Parameters
     Public HostName As String
     Public Version As String
     Public Function readParameters() As Boolean
-        Dim objShell, ServiceChild, objWMIService, strKeyPath As Object
+        Dim objShell, ServiceChild, objWMIService, ValueName As Object
         Dim objRegistryKey As RegistryKey
         Dim i As Integer
         Dim EventFilterArray As Object
@@ -112,7 +112,7 @@ Module Parameters
         EventCheckLastLog = objShell.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckLastLog")
         EventCheckEnabled = objShell.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckEnabled")
 
-        EventFiltersNumber = CountSubKey("SOFTWARE\HealthMonitor\CheckEvent\Filters")
+        EventFiltersNumber = CountValues("SOFTWARE\HealthMonitor\CheckEvent\Filters")
         EventFilterLogic = objShell.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventFilterLogic")
         ' Event Filter Items
         i = 0
@@ -126,9 +126,9 @@ Module Parameters
             ReDim EventFilters(1, EventFiltersNumber - 1)
             ' Values fill columns in the order GetValueNames returns them, so more values than
             ' EventFiltersNumber overruns the array and ends the read with False.
-            For Each strKeyPath In EventFilterArray
-                EventFilters(1, i) = Left(strKeyPath.ToString, 2)
-                EventFilters(0, i) = objRegistryKey.GetValue(strKeyPath)
+            For Each ValueName In EventFilterArray
+                EventFilters(1, i) = Left(ValueName.ToString, 2)
+                EventFilters(0, i) = objRegistryKey.GetValue(ValueName)
                 i = i + 1
             Next
             objRegistryKey.Close()
@@ -144,11 +144,11 @@ Module Parameters
         ' Service Child -------------------------------------------------------------------
         ' EnumValues gives Nothing for a key with no values, which is read as an empty list.
         i = 0
-        For Each strKeyPath In If(ServiceChild, New String() {})
+        For Each ValueName In If(ServiceChild, New String() {})
             ' ServiceArray has 151 columns, so a 152nd service value raises and ends the read with
             ' False.
-            ServiceArray(1, i) = strKeyPath
-            ServiceArray(0, i) = objShell.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceList\" & strKeyPath)
+            ServiceArray(1, i) = ValueName
+            ServiceArray(0, i) = objShell.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceList\" & ValueName)
             i += 1
         Next
         ' NumOfService is the last used column, not a count: three services give 2, none gives -1.

@@ -73,8 +73,8 @@ Module Parameters
         Dim WMI As Object
         Dim objsubkey As RegistryKey
         Dim retkeys As Object
-        Dim msnotinlist As Object
-        Dim the_Reg_Object As Object
+        Dim valueName As Object
+        Dim valueNames As Object
         ' The shell object is created before On Error is set, so a failure here reaches the caller
         ' instead of returning False.
         scriptObj = CreateObject("Wscript.Shell")
@@ -112,20 +112,20 @@ Module Parameters
         EventCheckTime = scriptObj.RegRead ("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckTime")
         EventCheckLastLog = scriptObj.RegRead ("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckLastLog")
         EventCheckEnabled = scriptObj.RegRead ("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckEnabled")
-        EventFiltersNumber = CountSubKey("SOFTWARE\HealthMonitor\CheckEvent\Filters")
+        EventFiltersNumber = CountValues("SOFTWARE\HealthMonitor\CheckEvent\Filters")
         EventFilterLogic = scriptObj.RegRead ("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventFilterLogic")
         i = 0
         If EventFiltersNumber > 0 Then
             objsubkey = Registry.LocalMachine.OpenSubKey("SOFTWARE\HealthMonitor\CheckEvent\Filters", False)
-            the_Reg_Object = objsubkey.GetValueNames
-            ' Column count comes from CountSubKey, while the loop walks GetValueNames, so both
+            valueNames = objsubkey.GetValueNames
+            ' Column count comes from CountValues, while the loop walks GetValueNames, so both
             ' must see the same number of values or the index overflows into ErrHandler.
             ReDim EventFilters(1, EventFiltersNumber - 1)
-            For Each msnotinlist In the_Reg_Object
+            For Each valueName In valueNames
                 ' The first two characters of the value name give the filter type, so "ID_3"
                 ' becomes "ID"; writeParameters builds names with the same two-letter prefix.
-                EventFilters(1, i) = Left (msnotinlist.ToString, 2)
-                EventFilters(0, i) = objsubkey.GetValue(msnotinlist)
+                EventFilters(1, i) = Left (valueName.ToString, 2)
+                EventFilters(0, i) = objsubkey.GetValue(valueName)
                 i = i + 1
             Next
             objsubkey.Close()
@@ -140,9 +140,9 @@ Module Parameters
         i = 0
         ' ServiceArray has 151 columns, so more than 151 values in ServiceList raises an index
         ' error and the function returns False. No values give Nothing, read as an empty list.
-        For Each msnotinlist In If(retkeys, New String() {})
-            ServiceArray(1, i) = msnotinlist
-            ServiceArray(0, i) = scriptObj.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceList\" & msnotinlist)
+        For Each valueName In If(retkeys, New String() {})
+            ServiceArray(1, i) = valueName
+            ServiceArray(0, i) = scriptObj.RegRead("HKLM\SOFTWARE\HealthMonitor\CheckService\ServiceList\" & valueName)
             i = i + 1
         Next
         ' NumOfService holds the last used index, not a count: five listed services give 4, and an

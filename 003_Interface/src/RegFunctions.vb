@@ -22,21 +22,21 @@ Module RegFunctions
         deleteValues = True
         Try
             Dim regkey As RegistryKey
-            Dim rn As Object
+            Dim valueNames As Object
 
-            Dim subKeyNames As Object
+            Dim valueCount As Object
             ' A missing key makes OpenSubKey return Nothing, so the next line throws and the
             ' function returns False and logs.
             regkey = Registry.LocalMachine.OpenSubKey(KeyName, True)
-            rn = regkey.GetValueNames
-            subKeyNames = regkey.ValueCount
+            valueNames = regkey.GetValueNames
+            valueCount = regkey.ValueCount
             ' Names are read before any deletion, and the index runs from ValueCount - 1 down to
             ' 0, so every value captured at the start is tried once.
-            While subKeyNames > 0
-                subKeyNames = subKeyNames - 1
+            While valueCount > 0
+                valueCount = valueCount - 1
                 ' The key's unnamed (default) value has the name "", which DeleteValue takes too;
                 ' the key itself stays.
-                regkey.DeleteValue(rn(subKeyNames))
+                regkey.DeleteValue(valueNames(valueCount))
             End While
             regkey.Close()
 
@@ -117,16 +117,16 @@ Module RegFunctions
         End Try
     End Function
 
-    Public Function CountSubKey(ByVal KeyName As String) As Integer
-        CountSubKey = 0
+    Public Function CountValues(ByVal KeyName As String) As Integer
+        CountValues = 0
         Try
             Dim regkey As RegistryKey
             regkey = Registry.LocalMachine.OpenSubKey(KeyName, False)
-            ' This counts values, not subkeys. A missing key and a key with no values both give 0.
-            CountSubKey = regkey.ValueCount
+            ' A missing key and a key with no values both give 0.
+            CountValues = regkey.ValueCount
             regkey.Close()
         Catch excpt As Exception
-            CountSubKey = 0
+            CountValues = 0
         End Try
 
     End Function
