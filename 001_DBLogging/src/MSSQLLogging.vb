@@ -129,10 +129,7 @@ Public Class MSSQLLogging
             sUseData = "USE " & QuoteDBName(Priv_Database)
             cmd.Connection = SQLConn
             cmd.CommandText = sUseData
-            Dim result As Integer = cmd.ExecuteNonQuery()
-            If result = 1 Then
-            Else
-            End If
+            cmd.ExecuteNonQuery()
             SQLConn.Close()
             CheckDBExistance = True
         Catch ex As Exception

@@ -95,7 +95,6 @@ Module Checks
     ''' It also advances the saved last-event time.
     ''' </summary>
     Public Function checkEvent(ByVal EventCheckLastLogPar As String, ByVal FilteredID(,) As String, ByVal N_Of_Filters As Integer) As String
-        Dim KeyName As String
         Dim colLogFiles
         Dim objLogFile
         Dim sQueryStringEvent As String = "SELECT * FROM Win32_NTLogEvent "
@@ -180,8 +179,7 @@ Module Checks
             If EventCheckLastLogPar < MaxTime Then
                 EventCheckLastLogPar = MaxTime
                 EventCheckLastLog = MaxTime
-                KeyName = "HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckLastLog"
-                WshShell.RegWrite(KeyName, EventCheckLastLogPar, "REG_SZ")
+                WshShell.RegWrite("HKLM\SOFTWARE\HealthMonitor\CheckEvent\EventCheckLastLog", EventCheckLastLogPar, "REG_SZ")
             End If
 
         Catch exc As Exception
@@ -349,8 +347,7 @@ Module Checks
     ''' Takes one load sample of every processor. CPUValue is set to the last processor's load.
     ''' </summary>
     Function checkCPUNow(ByVal CPUThresholdPar As Long, ByRef CPUValue As String) As String
-        Dim sQueryStringProcessor As Object
-        sQueryStringProcessor = "SELECT * FROM Win32_Processor"
+        Dim sQueryStringProcessor As String = "SELECT * FROM Win32_Processor"
 
         Dim colProcessors
         Dim objProcessor

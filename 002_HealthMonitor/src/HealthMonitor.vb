@@ -371,8 +371,6 @@ Public Class HealthMonitor
     Private Sub SubmitCheckEvent()
         Try
             Dim Result As String
-            Dim value As String
-            value = ""
             Result = Checks.checkEvent(Parameters.EventCheckLastLog, Parameters.EventFilters, Parameters.EventFiltersNumber)
 
             'If the event check fails then send a notification

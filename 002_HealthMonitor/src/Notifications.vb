@@ -145,7 +145,7 @@ Module Notifications
                             ' so "4 hour" becomes 4. Text shorter than the suffix, or a
                             ' non-numeric remainder, throws. The outer Catch then logs it and
                             ' no alert goes out.
-                            NrOfHours = CStr(Left$(Parameters.NotificationTimeOut, Len(Parameters.NotificationTimeOut) - Len(" hour")))
+                            NrOfHours = Left$(Parameters.NotificationTimeOut, Len(Parameters.NotificationTimeOut) - Len(" hour"))
                             ' DateDiff counts hour boundaries crossed, not whole elapsed
                             ' hours. 10:59 to 11:00 already counts as 1.
                             If DateDiff(DateInterval.Hour, LastNotification, Now) >= NrOfHours Then
