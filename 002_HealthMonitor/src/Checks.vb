@@ -14,7 +14,7 @@ Module Checks
         Dim DiskStatus As String
         Dim MessageString As String
         Dim objDiskUsedSpace
-        Dim objCurrentDisk
+        Dim objWMIService
         Dim objDiskSize
         Dim objDiskFreeSpaceMB
 
@@ -22,9 +22,9 @@ Module Checks
         Dim sQueryStringDisk As String = "SELECT * FROM Win32_LogicalDisk WHERE DriveType = 3"
         MessageString = "OK"
         Try
-            objCurrentDisk = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" & _
+            objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" & _
                HostName & "\root\cimv2")
-            colDisks = objCurrentDisk.ExecQuery(sQueryStringDisk)
+            colDisks = objWMIService.ExecQuery(sQueryStringDisk)
             For Each objDisk In colDisks
                 DiskStatus = "OK"
                 ' FreeSpace and Size come in bytes. Example: 5368709120 / 1024 / 1024 = 5120 MB.
@@ -265,7 +265,7 @@ Module Checks
     ''' logged to the database when that is enabled.
     ''' </summary>
     Public Function checkService(ByVal QueryStringWhereClause As String) As String
-        Dim objCurrentService
+        Dim objWMIService
         Dim objService
         Dim ServiceStatus As String
         Dim colServices
@@ -276,9 +276,9 @@ Module Checks
             ' The clause is appended straight after "WHERE" with no separator, so it must start
             ' with a space followed by a complete WQL condition.
             sQueryStringService = sQueryStringService + QueryStringWhereClause
-            objCurrentService = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" _
+            objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" _
                & HostName & "\root\cimv2")
-            colServices = objCurrentService.ExecQuery(sQueryStringService)
+            colServices = objWMIService.ExecQuery(sQueryStringService)
             For Each objService In colServices
                 ServiceStatus = "OK"
                 ' Any state other than "Running" is reported, including transitional states such
@@ -351,12 +351,12 @@ Module Checks
 
         Dim colProcessors
         Dim objProcessor
-        Dim objCurrentProcessor
+        Dim objWMIService
 
         Try
-            objCurrentProcessor = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" & _
+            objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" & _
                                             HostName & "\root\cimv2")
-            colProcessors = objCurrentProcessor.ExecQuery(sQueryStringProcessor)
+            colProcessors = objWMIService.ExecQuery(sQueryStringProcessor)
             checkCPUNow = "OK"
             For Each objProcessor In colProcessors
                 With objProcessor
@@ -454,16 +454,16 @@ Module Checks
         Dim MemoryStatus As String
         Dim MessageString As String
         Dim objMemoryUsedSpace
-        Dim objCurrentMemory
+        Dim objWMIService
         Dim objMemorySize
         Dim objMemoryFreeSpaceMB
 
         Dim sQueryStringMemory As String = "SELECT * FROM Win32_OperatingSystem"
         MessageString = "OK"
         Try
-            objCurrentMemory = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" & _
+            objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate,(Backup)}!\\" & _
                HostName & "\root\cimv2")
-            colMemory = objCurrentMemory.ExecQuery(sQueryStringMemory)
+            colMemory = objWMIService.ExecQuery(sQueryStringMemory)
             For Each objMemory In colMemory
                 MemoryStatus = "OK"
                 ' Both properties are in kilobytes. Example: 8388608 KB / 1024 = 8192 MB.

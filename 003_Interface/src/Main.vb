@@ -320,13 +320,13 @@ Module Main
     Public Sub OpenBrowser(ByVal url As String)
         Dim myBrowser As InternetExplorerClass
         Dim b As SHDocVw.IWebBrowserApp
-        Dim strURL As Object
-        strURL = Nothing
+        Dim emptyArgument As Object
+        emptyArgument = Nothing
         myBrowser = New SHDocVw.InternetExplorerClass
         b = myBrowser
         b.Visible = True
         ' The four optional Navigate arguments are passed as Nothing; only the URL is used.
-        b.Navigate(url, strURL, strURL, strURL, strURL)
+        b.Navigate(url, emptyArgument, emptyArgument, emptyArgument, emptyArgument)
     End Sub
     '
     ' The Event Log Function.
