@@ -297,8 +297,8 @@ Public Class HealthMonitor
             ' The upper bound is inclusive, so NumOfService is the last index, not the count.
             For i = 0 To Parameters.NumOfService
                 ' Row 0 of ServiceArray holds the "1" enable flag and row 1 holds the display
-                ' name. HasTerm marks whether a term has already been added, so only later terms get
-                ' " OR ". With enabled names A and B the filter is " DisplayName ='A' OR
+                ' name. HasTerm marks whether a term has already been added, so only later terms
+                ' get " OR ". With enabled names A and B the filter is " DisplayName ='A' OR
                 ' DisplayName='B'". If no service is enabled, the filter stays empty.
                 If Parameters.ServiceArray(0, i) = "1" And HasTerm = 1 Then
                     nextFilter = nextFilter & " OR DisplayName='" & EscapeWql(Parameters.ServiceArray(1, i)) & "'"
